@@ -1,4 +1,17 @@
 Namespace LsvBe
+    ''' <summary>
+    ''' Determines the archive documents that an LSV contract message concerns: Render fills Items
+    ''' and Results from Contract.
+    ''' </summary>
+    Public MustInherit Class DocumentsDetermination
+        Public Property ConnectionString As String
+        Public Property Contract As Xml.XmlDocument
+        Public Property Results As New List(Of Result)
+        Public Property Items As New List(Of EdokaDokument)
+
+        Public MustOverride Function Render() As Boolean
+    End Class
+
     Public Class CanceledDocuments
         Inherits DocumentsDetermination
 
