@@ -971,11 +971,11 @@ SaldierungEndde:
                 For Each ndr As DataRow In ds.Tables(0).Rows
                     blnFound = False
                     If ndr("Person_Nummer").ToString = dr("key_to").ToString Then
-                        If dr("reltyp") = "reg_owner" And ndr("BP_Person_Rel_Typ") = 2 Then
+                        If dr("reltyp") = "reg_owner" And ndr("BP_Person_Rel_Typ") = 6 Then
                             ndr("mutiert_am") = dtNow
                             blnFound = True
                             Exit For
-                        ElseIf dr("reltyp") = "acc_owner_lim" And ndr("BP_Person_Rel_Typ") = 6 Then
+                        ElseIf dr("reltyp") = "acc_owner_lim" And ndr("BP_Person_Rel_Typ") = 2 Then
                             ndr("mutiert_am") = dtNow
                             blnFound = True
                             Exit For
@@ -1030,11 +1030,11 @@ SaldierungEndde:
                 For Each ndr As DataRow In ds.Tables(0).Rows
                     blnFound = False
                     If ndr("BP_Nr").ToString = dr("key_to").ToString Then
-                        If dr("reltyp") = "reg_owner" And ndr("BP_Person_Rel_Typ") = 2 Then
+                        If dr("reltyp") = "reg_owner" And ndr("BP_Person_Rel_Typ") = 6 Then
                             ndr("mutiert_am") = dtNow
                             blnFound = True
                             Exit For
-                        ElseIf dr("reltyp") = "acc_owner_lim" And ndr("BP_Person_Rel_Typ") = 6 Then
+                        ElseIf dr("reltyp") = "acc_owner_lim" And ndr("BP_Person_Rel_Typ") = 2 Then
                             blnFound = True
                             ndr("mutiert_am") = dtNow
                             Exit For
@@ -1508,7 +1508,7 @@ SaldierungEndde:
     ''' <summary>
     ''' Links a document to a power-of-attorney right through sp_update_verfuegungsrecht_dokumentid.
     ''' Every error is logged or swallowed here, including one while opening the connection, and
-    ''' none is thrown to the caller.
+    ''' none is thrown to the caller. Returns True once the procedure ran, else nothing (False).
     ''' </summary>
     Function Update_Dokumentreferenz(ByVal Docid As String, ByVal Ref1 As String, ByVal Ref2 As String)
 
@@ -1528,6 +1528,7 @@ SaldierungEndde:
                 cmd.ExecuteNonQuery()
 
                 Globals.m_log.log("EDKB04: DBHandling.Verfuegungsrecht Update EDOKA-Dokument" & Docid & " " & Ref1 & " " & Ref2 & " erfolgreich ", 1)
+                Return True
             Catch ex As Exception
                 Globals.m_log.log("EDKB04: DBHandling.Verfuegungsrecht Update EDOKA-Dokument" & Docid & " " & Ref1 & " " & Ref2 & " nicht erfolgreich : " & ex.Message, 3)
             Finally
