@@ -311,6 +311,9 @@ Public Class xmlHandling
 
                                 'fill to register defined return values for insert and delete statements in dataAdapter
                                 sqlAdapter.Fill(table)
+                                ' Temporary ids count down from -1, so none meets an id the database hands back.
+                                table.Columns("id").AutoIncrementStep = -1
+                                table.Columns("id").AutoIncrementSeed = -1
 
                                 '   ----------------------------------------------------------------------
                                 '   for each row, if it exists in the dictionary it is already in DB and we remove it from the dictionary

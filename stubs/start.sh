@@ -11,9 +11,9 @@ pg_ctlcluster 15 main status >/dev/null 2>&1 || pg_ctlcluster 15 main start
 pg_ctlcluster 15 main reload
 psql="psql -h 127.0.0.1 -U postgres -v ON_ERROR_STOP=1 -q"
 until $psql -c 'select 1' >/dev/null 2>&1; do sleep 0.5; done
-$psql -c 'drop database if exists edoka' -c 'create database edoka'
-$psql -d edoka -f src/edoka.sql
 pkill -f SqlServer.dll || true
+$psql -c 'drop database if exists edoka with (force)' -c 'create database edoka'
+$psql -d edoka -f src/edoka.sql
 nohup dotnet stubs/SqlServer/bin/Debug/net10.0/SqlServer.dll 1433 \
     "Host=127.0.0.1;Username=postgres;Database=edoka;Search Path=dbo,public" >/tmp/sqlserver-standin.log 2>&1 &
 until (exec 3<>/dev/tcp/127.0.0.1/1433) 2>/dev/null; do sleep 0.5; done

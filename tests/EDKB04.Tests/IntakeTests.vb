@@ -1,0 +1,62 @@
+''' <summary>Start, folder intake, queue intake and the error limit; the messages need no database.</summary>
+Public Class IntakeTests
+    Private Shared ReadOnly Mitarbeiter As String = Telegram("Mitarbeiter Stammdaten")
+    Private Shared ReadOnly Unknown As String = Telegram("Unbekannt")
+
+    Public Shared Sub StartArmsWatchFolderAndPollsQueueOnlyWithTimerInterval()
+        Dim polling As New Service("start", timerInterval:="1000")
+        Dim folderOnly As New Service("start-no-timer", timerInterval:="0")
+        For Each svc As Service In {polling, folderOnly}
+            Equal(".xml", svc.Drop("m", Mitarbeiter).Single(), "folder intake")
+            File.WriteAllText(Path.Combine(svc.Queue, "q1.xml"), Mitarbeiter)
+        Next
+        WaitFor(Function() Not File.Exists(Path.Combine(polling.Queue, "q1.xml")), "the queue to be polled")
+        Threading.Thread.Sleep(3000)
+        Check(File.Exists(Path.Combine(folderOnly.Queue, "q1.xml")), "TimerInterval 0 must not poll the queue")
+    End Sub
+
+    Public Shared Sub FolderIntakeSplitsTelegramsAndMarksFailures()
+        Dim svc As New Service("folder")
+        Equal("split00001.xml|split00002.err|unsplitted.xml", String.Join("|", svc.Drop("two", Mitarbeiter, Unknown)), "debug copies")
+        Equal(".xml", svc.Drop("one", Mitarbeiter).Single(), "a single telegram is not split")
+    End Sub
+
+    Public Shared Sub QueueIntakeTakesTextMessagesAndSkipsOthers()
+        Dim svc As New Service("queue")
+        File.WriteAllBytes(Path.Combine(svc.Queue, "a.bin"), New Byte() {1, 2, 3})
+        File.WriteAllText(Path.Combine(svc.Queue, "b.xml"), Mitarbeiter & Unknown)
+        WaitFor(Function() Directory.GetFiles(svc.Queue).Length = 0, "the queue to be read")
+        WaitFor(Function() Directory.GetFiles(svc.DebugDir).Length = 3, "the debug copies")
+        Equal(1, Directory.GetFiles(svc.DebugDir, "*split00002.err").Length, "the failed telegram's copy")
+        ' The empty queue ends the poll, and the next poll takes a new message.
+        File.WriteAllText(Path.Combine(svc.Queue, "c.xml"), Mitarbeiter)
+        WaitFor(Function() Directory.GetFiles(svc.DebugDir).Length = 4, "the next poll")
+    End Sub
+
+    Public Shared Sub LoopQueueFalseReadsOneMessagePerPoll()
+        Dim svc As New Service("queue-once", loopQueue:="false")
+        File.WriteAllText(Path.Combine(svc.Queue, "1.xml"), Mitarbeiter)
+        File.SetLastWriteTimeUtc(Path.Combine(svc.Queue, "1.xml"), DateTime.UtcNow.AddMinutes(-1))
+        File.WriteAllText(Path.Combine(svc.Queue, "2.xml"), Mitarbeiter)
+        WaitFor(Function() Directory.GetFiles(svc.DebugDir).Length = 1, "the first message")
+        Check(File.Exists(Path.Combine(svc.Queue, "2.xml")), "the second message waits for the next poll")
+        WaitFor(Function() Directory.GetFiles(svc.DebugDir).Length = 2, "the second message")
+    End Sub
+
+    Public Shared Sub UnreachableQueueIsTriedAgainAtTheNextPoll()
+        Dim svc As New Service("queue-missing", makeQueue:=False)
+        Threading.Thread.Sleep(3000)
+        Directory.CreateDirectory(svc.Queue)
+        File.WriteAllText(Path.Combine(svc.Queue, "late.xml"), Mitarbeiter)
+        WaitFor(Function() Directory.GetFiles(svc.DebugDir).Length = 1, "the message after the queue came up")
+    End Sub
+
+    Public Shared Sub ErrorStopperAllowsFewerThanTheLimitWithinThePeriod()
+        Dim stopper As New EDKB04.ErrorStopper
+        stopper.init(2, 1)
+        Check(stopper.insert(), "first event within the limit")
+        Check(Not stopper.insert(), "second event reaches the limit")
+        Threading.Thread.Sleep(2100)
+        Check(stopper.insert(), "older events expire after the period")
+    End Sub
+End Class
