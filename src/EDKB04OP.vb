@@ -16,6 +16,8 @@ Public Class EDKB04OP
     Private WithEvents tmrQueuePolling As New System.Timers.Timer(2000)        ' = 2 Sekunden
     Private myStopper As EDKB04.ErrorStopper
     Private fileWatch As New FileSystemWatcher()
+    ' Held by the folder handler and the queue poll, so one intake runs at a time on the shared connection.
+    Private intakeLock As New Object
     ''' <summary>
     ''' This is seeded with the construction time, so the first GetFormatNow differs from it. The
     ''' format has 18 digits, down to ten-thousandths of a second.
@@ -159,7 +161,9 @@ Public Class EDKB04OP
             ''Ereignisbehandlung von Timer bleibt, MQ-Behandlung darunter
 
             File.AppendAllText(appPath & "\debug.log", Environment.NewLine & "ReadFromMQ: Start")
-            ReadfromMQ()
+            SyncLock intakeLock
+                ReadfromMQ()
+            End SyncLock
         Catch ex As Exception
             File.AppendAllText(appPath & "\debug.log", Environment.NewLine & "ReadFromMQ: Error: " & ex.Message)
             m_log.log("EDKB04: Exception catched in OnTimedEvent()", 0)
@@ -247,31 +251,33 @@ Public Class EDKB04OP
 
     ' called if a file is recognized in the EDKB04/inp folder
     Private Sub OnFileEvent(source As Object, e As FileSystemEventArgs)
-        archiveFilename = ""
+        SyncLock intakeLock
+            archiveFilename = ""
 
-        Try
-            Dim parentFolder As String = Params.Watchdir
-            Dim dir As New DirectoryInfo(parentFolder)
-            ' This handles every *.xml file in the folder, not only the one that raised the event.
-            ' A file is deleted after handling even if XMLtoObj failed. An exception, for example
-            ' on a file still being written, leaves that file and all later ones for the next
-            ' event.
-            Dim filesXmlFind As FileInfo() = dir.GetFiles("*.xml")
+            Try
+                Dim parentFolder As String = Params.Watchdir
+                Dim dir As New DirectoryInfo(parentFolder)
+                ' This handles every *.xml file in the folder, not only the one that raised the event.
+                ' A file is deleted after handling even if XMLtoObj failed. An exception, for example
+                ' on a file still being written, leaves that file and all later ones for the next
+                ' event.
+                Dim filesXmlFind As FileInfo() = dir.GetFiles("*.xml")
 
-            Dim xmlContent As String
-            Dim index As Integer = 0
-            For Each xmlFile In filesXmlFind
-                index = index + 1
-                Dim streamReadXml As New StreamReader(xmlFile.FullName)
-                xmlContent = streamReadXml.ReadToEnd()
-                streamReadXml.Close()
-                HandleXmlContent(xmlContent, xmlFile.Name)
-                File.Delete(xmlFile.FullName)
-            Next
+                Dim xmlContent As String
+                Dim index As Integer = 0
+                For Each xmlFile In filesXmlFind
+                    index = index + 1
+                    Dim streamReadXml As New StreamReader(xmlFile.FullName)
+                    xmlContent = streamReadXml.ReadToEnd()
+                    streamReadXml.Close()
+                    HandleXmlContent(xmlContent, xmlFile.Name)
+                    File.Delete(xmlFile.FullName)
+                Next
 
-        Catch ex As Exception
-            m_log.log("EDKB04: FileWatcher Error: " + ex.Message, 3)
-        End Try
+            Catch ex As Exception
+                m_log.log("EDKB04: FileWatcher Error: " + ex.Message, 3)
+            End Try
+        End SyncLock
     End Sub
 
     ' grants a unique Format string

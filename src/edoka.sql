@@ -70,12 +70,14 @@ create function sp_edkb04_get_nationalitaet(code varchar, out land varchar) as $
 create function sp_saldierter_partner(nrpar00 int) returns void as $$
     update dbo.partner set saldiert = 1 where nrpar00 = $1 $$ language sql;
 
--- The short name of the partners actively linked to the address: their name with the address's place.
+-- The short name of each partner actively linked to the address, as Update_Partner builds it: the
+-- name (bkpar00 without the place it appended after the last ', ') and the place of the partner's
+-- first active address by adresstype, none when that place is empty.
 create function sp_edkb04_update_kurzname(addrobjid varchar) returns void as $$
-    update dbo.partner p set kurzname_stamm = case when trim(p.bkpar00) like '%, ' || a.ort then trim(p.bkpar00)
-                                                   else trim(p.bkpar00) || ', ' || a.ort end
-    from dbo.partneradresse pa join dbo.partner_adresse a on a.addr_obj_id = pa.addr_obj_id
-    where pa.addr_obj_id = $1::int and pa.aktiv = 1 and pa.partnernr = p.nrpar00 and coalesce(a.ort, '') <> '' $$ language sql;
+    update dbo.partner p set kurzname_stamm = regexp_replace(trim(p.bkpar00), ', [^,]*$', '') || coalesce(', ' || nullif(
+        (select a.ort from dbo.partneradresse pa join dbo.partner_adresse a on a.addr_obj_id = pa.addr_obj_id
+         where pa.partnernr = p.nrpar00 and pa.aktiv = 1 order by pa.adresstype limit 1), ''), '')
+    where p.nrpar00 in (select partnernr from dbo.partneradresse where addr_obj_id = $1::int and aktiv = 1) $$ language sql;
 
 create function sp_get_verfuegungsrechte_pro_partner(nrpar00 varchar)
     returns table (avq_auth_extl_ref text, nrpar00 int, gueltig_bis date, dokumentid text) as $$

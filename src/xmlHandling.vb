@@ -1298,7 +1298,7 @@ SaldierungEndde:
     ''' <summary>
     ''' Cuts values to column lengths: NAVVG00 and NEVVG00 to 16, BEPRDLG to 35, TXRBK00 to 255.
     ''' NEVVG00 is also left-padded with zeros up to 12 characters, e.g. "4711" gives
-    ''' "000000004711"; longer values are only cut.
+    ''' "000000004711"; longer values and numbers containing "EBANK." are only cut.
     ''' </summary>
     Function hlp_vv_format(ByVal typ As String, ByVal istring As String) As String
         Dim outstr As String
@@ -1314,7 +1314,7 @@ SaldierungEndde:
                     outstr = Left(outstr, 16)
                 End If
 
-                If Not InStr(outstr, "EBANK.", CompareMethod.Text) Then
+                If InStr(outstr, "EBANK.", CompareMethod.Text) = 0 Then
                     intpos = Len(outstr)
                     Do While intpos < 12
                         outstr = "0" & outstr

@@ -7,8 +7,9 @@ Public Class AddressContractTests
 
     Public Shared Sub AddressIsInsertedThenUpdatedAndRenamesLinkedPartners()
         Dim svc As Service = Service.Db
-        Rows("insert into partner (nrpar00, bkpar00) values (@p0, @p1)", 8500, "Carl Test")
-        Rows("insert into partneradresse (partnernr, addr_obj_id, adresstype, aktiv) values (@p0, @p1, 1, 1)", 8500, 8501)
+        ' As Update_Partner leaves them: the place of the D address appended, and an H address.
+        Rows("insert into partner (nrpar00, bkpar00) values (@p0, @p1)", 8500, "Carl Test, Aarau")
+        Rows("insert into partneradresse (partnernr, addr_obj_id, adresstype, aktiv) values (@p0, @p1, 1, 1), (@p0, @p2, 2, 1)", 8500, 8501, 8504)
         Check(svc.Succeeds("a1", Address("8501", "Biel", <briefanrede2Zeile1>Sehr geehrte Frau Test</briefanrede2Zeile1>,
                                          <ablaufDatumAdresse>20301231</ablaufDatumAdresse>)), "first message")
         Dim a As DataRow = Rows("select * from partner_adresse where addr_obj_id = @p0", 8501).Single()
@@ -19,6 +20,8 @@ Public Class AddressContractTests
         a = Rows("select * from partner_adresse where addr_obj_id = @p0", 8501).Single()
         Equal("Olten|", a("ort") & "|" & a("ablaufdatum"), "updated address")
         Equal("Carl Test, Olten", Scalar("select kurzname_stamm from partner where nrpar00 = @p0", 8500), "short name")
+        Check(svc.Succeeds("a4", Address("8504", "Chur")), "the H address")
+        Equal("Carl Test, Olten", Scalar("select kurzname_stamm from partner where nrpar00 = @p0", 8500), "the first address names the place")
         Check(Not svc.Succeeds("a3", Address("X8501", "Bern")), "a non-numeric AvqObjId fails")
         Equal(0L, Scalar("select count(*) from partner_adresse where ort = @p0", "Bern"), "nothing written")
     End Sub
@@ -50,6 +53,12 @@ Public Class AddressContractTests
         vv = Rows("select * from vv where nevvg00 = @p0", "000000008601").Single()
         Equal(expectedKey & "|1|", String.Join("|", vv("nrvvg00"), vv("sarec00"), vv("validto")), "updated contract")
         Equal("8602:1:1|8603:4:0", String.Join("|", Rows("select addr_obj_id, adresstype, aktiv from vvadresse where nrvvg00 = @p0 order by addr_obj_id", expectedKey).Select(Function(r) r(0) & ":" & r(1) & ":" & r(2))), "unreported link deactivated")
+
+        ' An EBANK number is stored unpadded and found again as it is.
+        For Each nr As String In {"C-8630", "C-8631"}
+            Check(svc.Succeeds(nr, Contract("Container", <externeNr>EBANK.8630</externeNr>, <formatierteNr><%= nr %></formatierteNr>, <status>1</status>, <partnerNummer>8600</partnerNummer>)), nr)
+        Next
+        Equal("C-8631", Rows("select navvg00 from vv where nevvg00 = @p0", "EBANK.8630").Single()(0), "one EBANK contract, updated")
     End Sub
 
     Public Shared Sub ContractWithoutExternalNumberIsFoundByFormattedNumber()
