@@ -24,19 +24,19 @@ Public Class IntakeTests
     Public Shared Sub FilesDroppedTogetherAndAQueueMessageAreEachHandledOnce()
         Dim svc As New Service("together")
         Dim files As New Dictionary(Of String, String)
-        For Each nr As Integer In {8700, 8701}
+        For Each nr As Integer In {8900, 8901}
             files.Add("p" & nr, Telegram("Partner Stammdaten", <partner><avqObjKey><%= nr %></avqObjKey><typ>BP</typ><art>NAT</art><name>N</name></partner>))
             files.Add("a" & nr, Telegram("Adresse Stammdaten", <adresse><AvqObjId><%= nr %></AvqObjId><medium>post</medium><ort>Ort</ort></adresse>))
         Next
-        files.Add("s", Telegram("Schrankfach Stammdaten", <vertrag><externeNr>8702</externeNr><formatierteNr>S-8702</formatierteNr><partnerNummer>8700</partnerNummer></vertrag>))
+        files.Add("s", Telegram("Schrankfach Stammdaten", <vertrag><externeNr>8902</externeNr><formatierteNr>S-8902</formatierteNr><partnerNummer>8900</partnerNummer></vertrag>))
         For Each f In files
             File.WriteAllText(Path.Combine(svc.Dir, f.Key), f.Value)
         Next
-        File.WriteAllText(Path.Combine(svc.Queue, "k.xml"), Telegram("Konto Stammdaten", <vertrag><externeNr>8703</externeNr><formatierteNr>K-8703</formatierteNr><partnerNummer>8700</partnerNummer></vertrag>))
+        File.WriteAllText(Path.Combine(svc.Queue, "k.xml"), Telegram("Konto Stammdaten", <vertrag><externeNr>8903</externeNr><formatierteNr>K-8903</formatierteNr><partnerNummer>8900</partnerNummer></vertrag>))
         For Each f In files
             File.Move(Path.Combine(svc.Dir, f.Key), svc.Inp & f.Key & ".xml")
         Next
-        WaitFor(Function() CLng(Scalar("select (select count(*) from partner where nrpar00 in (8700, 8701)) + (select count(*) from partner_adresse where addr_obj_id in (8700, 8701)) + (select count(*) from vv where nevvg00 in ('000000008702', '000000008703'))")) = 6, "every row")
+        WaitFor(Function() CLng(Scalar("select (select count(*) from partner where nrpar00 in (8900, 8901)) + (select count(*) from partner_adresse where addr_obj_id in (8900, 8901)) + (select count(*) from vv where nevvg00 in ('000000008902', '000000008903'))")) = 6, "every row")
         Equal(0, Directory.GetFiles(svc.Inp).Length + Directory.GetFiles(svc.Queue).Length, "files and message taken")
         Equal(files.Count + 1, Directory.GetFiles(svc.DebugDir, "*.xml").Length, "one debug copy each, none failed")
         Equal(files.Count + 1, Directory.GetFiles(svc.DebugDir).Length, "no other copy")
