@@ -42,7 +42,9 @@ Public Class DokumentList
     End Function
 
     Public Sub Fill()
-        ' Results and the inhalt map are rebuilt on every call, while Selektors are kept.
+        ' Results and the inhalt map are rebuilt on every call, while Selektors are kept with
+        ' their flags cleared.
+        Me.EmptyAllSelektors()
         Me.DokumentIds = New List(Of String)
         Dim sConnectionString As String = Globals.sConnectionString_edoka
         Me.SelektorFromInhalt = New Dictionary(Of String, DokumentSelektor)

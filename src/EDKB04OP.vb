@@ -207,7 +207,7 @@ Public Class EDKB04OP
     End Function
 
     'Inserts a given Message into edk_data table
-    Sub InsertMessageIntoTableEdkData(Message As String)
+    Function InsertMessageIntoTableEdkData(Message As String) As Boolean
         Dim doc As New XmlDocument()
         doc.LoadXml(Message)
 
@@ -239,15 +239,15 @@ Public Class EDKB04OP
                         SqlAdapter.InsertCommand.Parameters.AddWithValue("@tgNummer", TG)
                         SqlAdapter.InsertCommand.ExecuteNonQuery()
                     End Using
-
+                    Return True
                 Catch ex As Exception
-                    ' Database errors are logged and not rethrown, so the caller still sees
-                    ' success.
+                    ' Database errors are logged and not rethrown; the caller sees False.
                     m_log.log("EDKB04: InsertMessageIntoTableXmlData Error: " + ex.ToString(), 0)
+                    Return False
                 End Try
             End Using
         End Using
-    End Sub
+    End Function
 
     ' called if a file is recognized in the EDKB04/inp folder
     Private Sub OnFileEvent(source As Object, e As FileSystemEventArgs)
@@ -390,7 +390,7 @@ Public Class EDKB04OP
         archiveFilename = ""
 
         File.AppendAllText(appPath & "\debug.log", Environment.NewLine & "ReadFromMQ: Dim")
-        Dim qmgr As IBM.WMQ.MQQueueManager
+        Dim qmgr As IBM.WMQ.MQQueueManager = Nothing
         Dim queue As IBM.WMQ.MQQueue = Nothing
 
         File.AppendAllText(appPath & "\debug.log", Environment.NewLine & "ReadFromMQ: QueueName:" & Params.MQQueueName)
@@ -520,6 +520,9 @@ Public Class EDKB04OP
             End If
             bolSuccess = False
         Finally
+            ' Each poll connects anew, so the queue is closed and the connection ended here.
+            If queue IsNot Nothing Then queue.Close()
+            If qmgr IsNot Nothing Then qmgr.Disconnect()
             'Restart timer-- this is now done in  OnTimedEvent, wg. 30-Min-Session()
             If CInt(Params.TimerInterval) > 0 Then 'Scheduler-Test ist die Anzahl Sekunden = 0
             End If
@@ -532,11 +535,9 @@ Public Class EDKB04OP
     '' *************************************** XMLtoObj
     Private Function XMLtoObj(strXMLContent As String) As Boolean
         If IsKreditantragWizardMessage(strXMLContent) Then
-            ' Wizard messages skip xmlHandling and always return True, because database errors are
-            ' logged and swallowed inside. Parse errors here are outside the Try and reach the
-            ' caller.
-            InsertMessageIntoTableEdkData(strXMLContent)
-            Return True
+            ' Wizard messages skip xmlHandling; database errors are logged inside and give False.
+            ' Parse errors here are outside the Try and reach the caller.
+            Return InsertMessageIntoTableEdkData(strXMLContent)
         Else
             Try
                 Dim returnResult As Boolean

@@ -70,7 +70,7 @@ Public Class xmlHandling
                     Case "Adresse Stammdaten"
                         Dim medium As String = XmlHelper.GetItemValueByTagName(doc, "medium")
                         If medium = "email" Then
-                            Update_Email()
+                            Result = Update_Email()
                         Else
                             Result = update_Adresse()
                         End If
@@ -420,9 +420,9 @@ Public Class xmlHandling
             If hlp_Check_Saldierung(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"), XmlHelper.GetItemValueByTagName(doc, "status")) Then
 
                 'Partner saldieren
+                Dim conn As New SqlClient.SqlConnection
                 Try
                     Dim cmd As New SqlClient.SqlCommand
-                    Dim conn As New SqlClient.SqlConnection
 
                     cmd.CommandText = "dbo.sp_saldierter_partner"
                     cmd.CommandTimeout = Globals.Params.SqlTimeout
@@ -447,6 +447,7 @@ Public Class xmlHandling
                 Catch ex As Exception
                     Globals.m_log.log("EDKB04: Partner-Saldierung error (sp_saldierter_partner): PNR=" & partnernr.ToString & ", Msg:" & Err.Description, 3)
                     rc = False
+                    conn.Dispose()
                     ' Jumps to the label past End Try with rc already set, leaving out everything
                     ' below.
                     GoTo SaldierungEndde
@@ -481,7 +482,8 @@ Public Class xmlHandling
 
             drRow("nrpar00") = partnernr
             drRow("validto") = System.DBNull.Value
-            If XmlHelper.GetItemValueByTagName(doc, "ablaufDatum") <> "" Then
+            ' An impossible expiry date leaves validto empty.
+            If hlp_Transformdate(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum")) <> "" Then
                 drRow("validto") = hlp_Transformdate(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"))
             End If
 
@@ -1510,8 +1512,8 @@ SaldierungEndde:
 
     ''' <summary>
     ''' Links a document to a power-of-attorney right through sp_update_verfuegungsrecht_dokumentid.
-    ''' Every error is logged or swallowed here, including one while opening the connection, and
-    ''' none is thrown to the caller. Returns True once the procedure ran, else nothing (False).
+    ''' Every error is logged here, including one while opening the connection, and none is
+    ''' thrown to the caller. Returns True once the procedure ran, else nothing (False).
     ''' </summary>
     Function Update_Dokumentreferenz(ByVal Docid As String, ByVal Ref1 As String, ByVal Ref2 As String)
 
@@ -1541,6 +1543,7 @@ SaldierungEndde:
 
 
         Catch ex As Exception
+            Globals.m_log.log("EDKB04: DBHandling.Verfuegungsrecht Update EDOKA-Dokument" & Docid & " nicht erfolgreich : " & ex.Message, 3)
         End Try
 
     End Function
@@ -1613,8 +1616,8 @@ SaldierungEndde:
 
         If Len(instr) <> 0 Then
             strDatum = hlp_Transformdate(instr)
-            If IsDate(strDatum) And CDate(strDatum) <= Now And Status = "7" Then Return True
-            If IsDate(strDatum) And CDate(strDatum) > Now And Status = "7" Then Return False
+            If IsDate(strDatum) AndAlso CDate(strDatum) <= Now And Status = "7" Then Return True
+            If IsDate(strDatum) AndAlso CDate(strDatum) > Now And Status = "7" Then Return False
         End If
         Return False
 

@@ -73,6 +73,10 @@ Public Class MQQueueManager
         If Not Directory.Exists(folder) Then Throw New MQException(MQC.MQCC_FAILED, MQC.MQRC_UNKNOWN_OBJECT_NAME)
         Return New MQQueue(folder)
     End Function
+
+    ''' <summary>Ends the connection; a folder holds nothing open between calls.</summary>
+    Public Sub Disconnect()
+    End Sub
 End Class
 
 Public Class MQQueue
@@ -105,5 +109,9 @@ Public Class MQQueue
             If DateTime.Now >= deadline Then Throw New MQException(MQC.MQCC_FAILED, MQC.MQRC_NO_MSG_AVAILABLE)
             Thread.Sleep(100)
         Loop
+    End Sub
+
+    ''' <summary>Closes the queue; a folder holds nothing open between calls.</summary>
+    Public Sub Close()
     End Sub
 End Class

@@ -31,6 +31,7 @@ Public Class AddressContractTests
             Check(Service.Db.Succeeds("e-" & mail, Telegram("Adresse Stammdaten", <adresse><AvqObjId>8502</AvqObjId><medium>email</medium><zeile1><%= mail %></zeile1></adresse>)), mail)
             Equal(mail & ":1", String.Join("|", Rows("select email, aktiv from partneremail_data where addr_obj_id = @p0", 8502).Select(Function(r) r(0) & ":" & r(1))), "e-mail row")
         Next
+        Check(Not Service.Db.Succeeds("e-bad", Telegram("Adresse Stammdaten", <adresse><AvqObjId>X8502</AvqObjId><medium>email</medium><zeile1>q@y.ch</zeile1></adresse>)), "a non-numeric AvqObjId fails")
     End Sub
 
     Private Shared Function Contract(type As String, ParamArray content As Object()) As String

@@ -62,6 +62,10 @@ Public Class PartnerTests
         Dim p As DataRow = Rows("select saldiert, bkpar00 from partner where nrpar00 = @p0", 8160).Single()
         Equal(1, p("saldiert"), "closed")
         Equal("Alt", p("bkpar00"), "nothing else written")
+        ' An impossible expiry date neither closes the partner nor fails the message.
+        Check(Service.Db.Succeeds("s7-date", Telegram("Partner Stammdaten", <partner><avqObjKey>8161</avqObjKey><status>7</status><ablaufDatum>20201341</ablaufDatum><vorname>Neu</vorname></partner>)), "impossible date")
+        p = Rows("select saldiert, validto from partner where nrpar00 = @p0", 8161).Single()
+        Equal("0|", p("saldiert") & "|" & p("validto").ToString(), "written, not closed")
     End Sub
 
     Public Shared Sub NonNumericPartnerKeyWritesNothingAndFails()
