@@ -482,10 +482,9 @@ Public Class xmlHandling
 
             drRow("nrpar00") = partnernr
             drRow("validto") = System.DBNull.Value
-            ' An impossible expiry date leaves validto empty.
-            If hlp_Transformdate(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum")) <> "" Then
-                drRow("validto") = hlp_Transformdate(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"))
-            End If
+            ' An empty or impossible expiry date leaves validto empty.
+            Dim validto As String = hlp_Transformdate(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"))
+            If validto <> "" Then drRow("validto") = validto
 
             ' This line is reached only when the same check above returned False.
             drRow("saldiert") = hlp_Check_Saldierung(XmlHelper.GetItemValueByTagName(doc, "ablaufDatum"), XmlHelper.GetItemValueByTagName(doc, "status"))
