@@ -46,11 +46,8 @@ Public Class EDKB04OP
             ''''Programm-Logfile starten
             'Add code here to start your service. Your service will start after this method
             'returns.
-            Dim oldLog As New log
-            m_logOld = oldLog
-
-            Dim newLog As New LogAdapter
-            m_log = newLog
+            m_logOld = New log
+            m_log = New LogAdapter
 
             m_log.start()
             m_log.log("EDKB04: Start", 1)

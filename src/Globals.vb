@@ -40,7 +40,7 @@ Module Globals
     Public Class LogAdapter
         Public Sub log(ByVal msg As String, Optional type As Integer = 0)
             ' m_logOld must be assigned before logging, or this throws.
-            m_logOld.b(msg & LogId, type)
+            m_logOld.write(msg & LogId, type)
         End Sub
         Public Sub start()
             m_logOld.start()
@@ -50,7 +50,7 @@ Module Globals
         End Sub
     End Class
     Public Class log
-        Public Sub b(ByVal msg As String, Optional type As Integer = 0)
+        Public Sub write(ByVal msg As String, Optional type As Integer = 0)
             ' Debug.Print is only compiled in when DEBUG is defined, so other builds write
             ' nothing.
             System.Diagnostics.Debug.Print("{0}: {1}", type, msg)
