@@ -114,7 +114,6 @@ Public Class EDKB04OP
     ''' "split00002" gives DebugDir, then the base, then "split00002.xml".
     ''' </summary>
     Private Function writeDebug(xmlstring As String, Optional filenameSuffix As String = "", Optional filenameBase As String = "") As String
-        Dim returnValue As Boolean = True
         Dim debugFilename As String = ""
         Try
 
@@ -129,7 +128,6 @@ Public Class EDKB04OP
             objFile.Close()
         Catch ex As Exception
             m_log.log("EDKB04: Error beim Abspeichern der Debug .xml Daten", 0)
-            returnValue = False
         End Try
         Return debugFilename
     End Function
@@ -261,9 +259,7 @@ Public Class EDKB04OP
                 Dim filesXmlFind As FileInfo() = dir.GetFiles("*.xml")
 
                 Dim xmlContent As String
-                Dim index As Integer = 0
                 For Each xmlFile In filesXmlFind
-                    index = index + 1
                     Dim streamReadXml As New StreamReader(xmlFile.FullName)
                     xmlContent = streamReadXml.ReadToEnd()
                     streamReadXml.Close()
@@ -326,10 +322,8 @@ Public Class EDKB04OP
         xmlElements = Split(strXMLContent, strXmlrecord, -1, CompareMethod.Text)
 
         Dim countTelegrams As Integer = 0
-        Dim teleStringUsed As String
         For Each teleString In xmlElements
-            teleStringUsed = teleString
-            If teleStringUsed.Trim() <> "" Then
+            If teleString.Trim() <> "" Then
                 countTelegrams += 1
             End If
         Next
@@ -372,7 +366,6 @@ Public Class EDKB04OP
                     System.Threading.Thread.Sleep(Params.WaitForBrake)
                     Dim dtStop As DateTime = DateTime.Now
                     Dim elapsedTicks As Long = dtStop.Ticks - dtStart.Ticks
-                    Dim elapsedSpan As New TimeSpan(elapsedTicks)
                     m_log.log(String.Format("EDKB04: elapsedTicks = {0}", elapsedTicks), 0)
                 End If
             End If
@@ -441,7 +434,6 @@ Public Class EDKB04OP
 
                 Dim msg As IBM.WMQ.MQMessage
                 Dim opt As IBM.WMQ.MQGetMessageOptions
-                Dim msgText As String
 
                 msg = New IBM.WMQ.MQMessage()
                 opt = New IBM.WMQ.MQGetMessageOptions()
@@ -471,12 +463,9 @@ Public Class EDKB04OP
                     ' repeats do not flood the log.
                     If msg.Format.CompareTo(IBM.WMQ.MQC.MQFMT_STRING) = 0 Then
                         strText = msg.ReadString(msg.MessageLength)
-                        strText = strText
-
-                        msgText = strText
 
                         'Execute XMLtoObj - den leeren String entfernen!!!
-                        HandleXmlContent(msgText, "") ' most probably, a file of fixed size max.64K, with many Telegrammes.., MVS fixed balanced..
+                        HandleXmlContent(strText, "") ' most probably, a file of fixed size max.64K, with many Telegrammes.., MVS fixed balanced..
                         bolSuccess = True
                     Else
 
