@@ -230,23 +230,22 @@ Public Class xmlHandling
                                                     "id")
 
             Dim connectionString As String = Globals.sConnectionString_edoka
-            Dim commaSeperatedListOfMailAddresses As String = XmlHelper.GetItemValueByTagName(doc, "berechtigteEmailAdressen")
-            Const columns As Integer = 100
+            Dim semicolonSeparatedListOfMailAddresses As String = XmlHelper.GetItemValueByTagName(doc, "berechtigteEmailAdressen")
+            Const emailAdresseLength As Integer = 100
 
             Dim dictXmlValuesWithLowerCaseAsKey As New Dictionary(Of String, String)
             Dim dbRowsToRemove As New List(Of DataRow)
             ' Splitting an empty string yields one empty element, so with no list the loop below
             ' sees only "" and adds nothing.
-            Dim mailAddressArray As String() = "".Split(CType(Nothing, Char()))
+            Dim mailAddressArray As String() = "".Split()
 
             '   ----------------------------------------------------------------------
             '   build dictionary for mail addresses with lower cases as key
             '   ----------------------------------------------------------------------
 
-            If Not String.IsNullOrEmpty(commaSeperatedListOfMailAddresses) Then
-                ' Semicolon is the only separator despite the variable name; a comma-separated
-                ' list stays a single entry.
-                mailAddressArray = commaSeperatedListOfMailAddresses.Split(";")
+            If Not String.IsNullOrEmpty(semicolonSeparatedListOfMailAddresses) Then
+                ' Semicolon is the only separator; a comma-separated list stays a single entry.
+                mailAddressArray = semicolonSeparatedListOfMailAddresses.Split(";")
             End If
 
             For Each mailAddress As String In mailAddressArray
@@ -292,7 +291,7 @@ Public Class xmlHandling
                                 ' email_adresse from each added row.
                                 sqlAdapter.InsertCommand.Parameters.Add(New SqlParameter("@partner_nr", SqlDbType.Int, 4, "partner_nr"))
                                 ' Size 100 caps the parameter length for email_adresse.
-                                sqlAdapter.InsertCommand.Parameters.Add(New SqlParameter("@email_adresse", SqlDbType.NVarChar, columns, "email_adresse"))
+                                sqlAdapter.InsertCommand.Parameters.Add(New SqlParameter("@email_adresse", SqlDbType.NVarChar, emailAdresseLength, "email_adresse"))
 
                                 '   ----------------------------------------------------------------------
                                 '   set delete command
@@ -385,7 +384,6 @@ Public Class xmlHandling
         Catch ex As Exception
 
             ' The exception is rethrown so that Update_Partner logs it and returns False.
-            Dim msg As String = ex.Message
             Throw ex
 
         End Try
@@ -1025,7 +1023,7 @@ SaldierungEndde:
             Dim cb As SqlCommandBuilder = New SqlCommandBuilder(da)
             da.Update(ds, "Beziehung")
             da.Dispose()
-            da.Dispose()
+            ds.Dispose()
 
         Else  'Bei einer Person wird nur die P3 geliefert die P1 wird erzeugt
             ' Same as the BP branch with roles swapped: matching compares BP_Nr with key_to, and
@@ -1082,7 +1080,7 @@ SaldierungEndde:
             Dim cb As SqlCommandBuilder = New SqlCommandBuilder(da)
             da.Update(ds, "Beziehung")
             da.Dispose()
-            da.Dispose()
+            ds.Dispose()
         End If
 
     End Function
