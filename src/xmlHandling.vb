@@ -43,7 +43,6 @@ Public Class xmlHandling
 
             Result = True
             OriginalXml = strdata
-            Dim ds As DataSet = New DataSet
 
             If Result Then
                 doc.LoadXml(strdata)
